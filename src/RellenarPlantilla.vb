@@ -171,7 +171,7 @@ Public Class RellenarPlantilla
 
     End Function
 
-    Private Shared Function IdentificadorSql(ByVal nombre As String) As String
+    Friend Shared Function IdentificadorSql(ByVal nombre As String) As String
         Dim partes As String() = nombre.Split("."c)
         For i As Integer = 0 To partes.Length - 1
             ' Each dot-separated part is bracketed with any existing brackets stripped and inner
