@@ -70,10 +70,11 @@ Public Class RellenarPlantilla
                             If Salida = 0 And Salida <> Nothing Then
                                 Dim datos As Byte() = manejadorPlantillas.ConvertirFicheroEnRutaTemporalEnBinario(rutaFicherosTemporales + nbFichero + "." + formatoFichero, cCom)
                                 Dim conn As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
-                                Dim sqlupdate As New SqlCommand("UPDATE " + IdentificadorSql(nbTablaGuardarSalida) + " (" + IdentificadorSql(nbColumnaSalida) + "," + IdentificadorSql(nbColumnaDatosSalida) + ")  VALUES (@DOCUMENTO, @DOCUMENTODATOS)", conn)
+                                Dim sqlupdate As New SqlCommand("UPDATE " + IdentificadorSql(nbTablaGuardarSalida) + " SET " + IdentificadorSql(nbColumnaSalida) + " = @DOCUMENTO ," + IdentificadorSql(nbColumnaDatosSalida) + " = @DOCUMENTODATOS WHERE " + IdentificadorSql(nbColumnaIdSalida) + " = @IDDOC", conn)
 
                                 sqlupdate.Parameters.Add("@DOCUMENTO", SqlDbType.VarChar).Value = nbDocSalida + "." + formatoFichero
                                 sqlupdate.Parameters.Add("@DOCUMENTODATOS", SqlDbType.Image, datos.Length).Value = datos
+                                sqlupdate.Parameters.Add("@IDDOC", SqlDbType.Int).Value = idDocumentoSalida
 
                                 conn.Open()
                                 sqlupdate.ExecuteNonQuery()
