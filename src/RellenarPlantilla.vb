@@ -69,7 +69,7 @@ Public Class RellenarPlantilla
                         If manejadorPlantillas.buscarReemplazarFICHEROPLANO(rutaFicherosTemporales + nbFichero, idRegistroForm, errores) Then
                             If Salida = 0 And Salida <> Nothing Then
                                 Dim datos As Byte() = manejadorPlantillas.ConvertirFicheroEnRutaTemporalEnBinario(rutaFicherosTemporales + nbFichero + "." + formatoFichero, cCom)
-                                Using conn As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                                Using conn As New SqlConnection(cCom.BaseDatos.ConnectionString)
                                 Dim sqlupdate As New SqlCommand("UPDATE " + IdentificadorSql(nbTablaGuardarSalida) + " SET " + IdentificadorSql(nbColumnaSalida) + " = @DOCUMENTO ," + IdentificadorSql(nbColumnaDatosSalida) + " = @DOCUMENTODATOS WHERE " + IdentificadorSql(nbColumnaIdSalida) + " = @IDDOC", conn)
 
                                 sqlupdate.Parameters.Add("@DOCUMENTO", SqlDbType.VarChar).Value = nbDocSalida + "." + formatoFichero
@@ -125,7 +125,7 @@ Public Class RellenarPlantilla
                                     cCom.Log("va a updatear en la base de datos", "traza plantilla")
                                     nbColumnaDatosSalida = nbColumnaDatosSalida.ToUpper()
                                     nbColumnaSalida = nbColumnaSalida.ToUpper()
-                                    Using conn As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                                    Using conn As New SqlConnection(cCom.BaseDatos.ConnectionString)
                                     Dim sqlupdate As New SqlCommand("UPDATE " + IdentificadorSql(nbTablaGuardarSalida) + " SET " + IdentificadorSql(nbColumnaSalida) + " = @DOCUMENTO ," + IdentificadorSql(nbColumnaDatosSalida) + " = @DOCUMENTODATOS WHERE " + IdentificadorSql(nbColumnaIdSalida) + " = @IDDOC", conn)
 
                                     sqlupdate.Parameters.Add("@DOCUMENTO", SqlDbType.VarChar).Value = nbDocSalida + "." + formatoFichero
