@@ -194,9 +194,6 @@ Public Class RellenarPlantilla
         ' holding the file name, e.g. "PLANTILLADATOS" becomes "PLANTILLA".
         columnaPlantilla = columnaPlantilla.Replace("DATOS", String.Empty)
 
-        Dim conn As New SqlConnection()
-        conn.ConnectionString = cadCon
-        Dim cmd As New SqlCommand()
         Dim idNumerico As Long
         Dim filtroId As String = "NULL"
         ' Only a value that parses as Long reaches the SQL text; anything else leaves the filter
