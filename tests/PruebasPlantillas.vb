@@ -42,28 +42,28 @@ Public Class PruebasPlantillas
     End Function
 
     <Fact>
-    Sub J5_J6_FormatoYDisponibilidad()
+    Sub FormatoYDisponibilidad()
         Guardar("1", "carta.informe.docx", Nothing)
         Assert.Equal("docx", New RellenarPlantilla().obtenerFormatoArchivo(Cadena, "1", "PLANTILLAS", "PLANTILLADATOS", New cComunArea(Cadena)))
         Assert.True(New RellenarPlantilla().holaMundo())
     End Sub
 
     <Fact>
-    Sub J1_TextoDejadoEnLaCarpeta()
+    Sub TextoDejadoEnLaCarpeta()
         Guardar("2", "carta.txt", Encoding.UTF8.GetBytes(Texto))
         Assert.True(Rellenar("2", "7", "0", "1"))
         Assert.Equal("Hola Ana de Lugo", File.ReadAllText(Directory.GetFiles(ruta, "*.doc.TXT").Single()))
     End Sub
 
     <Fact>
-    Sub J2_HtmlGuardado()
+    Sub HtmlGuardado()
         Dim datos As Byte() = Guardado("3", "carta.html", Encoding.UTF8.GetBytes("<p>" + Texto + "</p>"), "0", "HTML")
         Assert.Equal("<p>Hola Ana de Lugo</p>", Encoding.UTF8.GetString(datos))
     End Sub
 
     ' No form record; a template that isn't there; a non-numeric output id.
     <Fact>
-    Sub E1_ErroresSinNadaGuardado()
+    Sub ErroresSinNadaGuardado()
         Guardar("4", "carta.txt", Encoding.UTF8.GetBytes(Texto))
         Assert.False(Rellenar("4", "99", "0", "0"))
         Assert.False(Rellenar("40", "7", "0", "0", "4"))
@@ -72,14 +72,14 @@ Public Class PruebasPlantillas
     End Sub
 
     <Fact>
-    Sub J3_DocxGuardadoComoWord()
+    Sub DocxGuardadoComoWord()
         Dim docx As New Compression.ZipArchive(New MemoryStream(Guardado("5", "carta.docx", File.ReadAllBytes("../../../carta.docx"), "0", "DOCX")))
         Assert.Contains("Hola Ana de Lugo", New StreamReader(docx.GetEntry("word/document.xml").Open()).ReadToEnd())
         Assert.Single(Directory.GetFiles(ruta))
     End Sub
 
     <Fact>
-    Sub J4_DocDadoComoPdf()
+    Sub DocDadoComoPdf()
         File.WriteAllBytes(ruta + "s.pdf", Guardado("6", "carta.doc", File.ReadAllBytes("../../../carta.doc"), "1", "PDF"))
         Dim pdftotext As Process = Process.Start(New ProcessStartInfo("pdftotext", {ruta + "s.pdf", "-"}) With {.RedirectStandardOutput = True})
         Assert.Contains("Hola Ana de Lugo", pdftotext.StandardOutput.ReadToEnd())
