@@ -81,18 +81,18 @@ Public Module ServidorSql
 
     ' SQL batch: the text after ALL_HEADERS. RPC (sp_executesql): the SQL, its declarations, then
     ' the parameters.
-    Private Sub Ejecutar(db As SqliteConnection, tipo As Integer, d As Byte(), w As BinaryWriter)
-        Dim p As Integer = BitConverter.ToInt32(d, 0)
+    Private Sub Ejecutar(db As SqliteConnection, tipo As Integer, datos As Byte(), w As BinaryWriter)
+        Dim p As Integer = BitConverter.ToInt32(datos, 0)
         Dim cmd As SqliteCommand = db.CreateCommand()
         If tipo = 1 Then
-            cmd.CommandText = Encoding.Unicode.GetString(d, p, d.Length - p)
+            cmd.CommandText = Encoding.Unicode.GetString(datos, p, datos.Length - p)
         Else
             p += 6
             Dim orden As Integer = 0
-            Do While p < d.Length
-                Dim nombre As String = Encoding.Unicode.GetString(d, p + 1, d(p) * 2)
-                p += d(p) * 2 + 2
-                Dim dato As Object = Valor(d, p)
+            Do While p < datos.Length
+                Dim nombre As String = Encoding.Unicode.GetString(datos, p + 1, datos(p) * 2)
+                p += datos(p) * 2 + 2
+                Dim dato As Object = Valor(datos, p)
                 If orden = 0 Then cmd.CommandText = dato
                 If orden > 1 Then cmd.Parameters.AddWithValue(nombre, dato)
                 orden += 1
@@ -106,25 +106,25 @@ Public Module ServidorSql
         End Using
     End Sub
 
-    Private Function Valor(d As Byte(), ByRef p As Integer) As Object
-        Dim tipo As Byte = d(p)
+    Private Function Valor(datos As Byte(), ByRef p As Integer) As Object
+        Dim tipo As Byte = datos(p)
         Dim n As Integer
         Select Case tipo
             Case &H26
-                n = If(d(p + 2) = 0, -1, d(p + 2))
+                n = If(datos(p + 2) = 0, -1, datos(p + 2))
                 p += 3
             Case &H22
-                n = BitConverter.ToInt32(d, p + 5)
+                n = BitConverter.ToInt32(datos, p + 5)
                 p += 9
             Case &HA7, &HE7
-                n = BitConverter.ToUInt16(d, p + 8)
+                n = BitConverter.ToUInt16(datos, p + 8)
                 p += 10
                 If n = &HFFFF Then n = -1
             Case Else
                 Throw New NotSupportedException("Tipo de parametro no admitido: " & tipo)
         End Select
         If n < 0 Then Return DBNull.Value
-        Dim v As Byte() = d.AsSpan(p, n).ToArray()
+        Dim v As Byte() = datos.AsSpan(p, n).ToArray()
         p += n
         If tipo = &H26 Then Return If(n = 4, BitConverter.ToInt32(v), BitConverter.ToInt64(v))
         If tipo = &H22 Then Return v
